@@ -3,7 +3,7 @@ Public Class frmGlobHotkey
     '  then the keys will be stored into these module variables
     Private svMOdCommandLineAttributes As String
     Private svMOdCommandLineCode As String
-    Private svMOdQuotationMark As String
+    Private svMOdQuotationMark As String = """"
 
     ' CAUTION: do not change the name below, because then this application can't communicate with manager goHOT
     Public Const APP_REG_NAME As String = "MouseAndKeyRecorder"
