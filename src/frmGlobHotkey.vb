@@ -821,8 +821,8 @@ Public Class frmGlobHotkey
             ' in this case the language file is not there !!!
             bMOdKeyboardLanguageChosen = False
         Else
-            i_ReadLanguageFile(tmpFilename)
             bMOdKeyboardLanguageChosen = True
+            i_ReadLanguageFile(tmpFilename)
         End If
         ReadLanguageFile = bMOdKeyboardLanguageChosen
     End Function
@@ -858,10 +858,9 @@ Public Class frmGlobHotkey
         tmpTwo = ""
         tmpThree = ""
 
-        ' A file that cannot be opened jumps to Exitwithtofail without reading anything.
+        ' A file that cannot be opened, or a line that cannot be stored, jumps to Exitwithtofail.
         On Error GoTo Exitwithtofail
         FileOpen(nFileNumber, p_Filename, OpenMode.Input)
-        On Error GoTo 0
 
         ' and read in the data
         svMOdQuotationMark = ""
@@ -911,6 +910,7 @@ Public Class frmGlobHotkey
             End If
 LoopL:
         Loop
+        On Error GoTo 0
         ' added because of missing quotationmark (standard language file could be changed)
         If (svMOdQuotationMark = "") Then
             bMOdKeyboardLanguageChosen = False
@@ -923,6 +923,7 @@ LoopL:
         ' On error reset all language values to standard (return to the last value)
 Exitwithtofail:
         bMOdKeyboardLanguageChosen = False
+        FileClose(nFileNumber)
     End Sub
 
     ''' <summary>

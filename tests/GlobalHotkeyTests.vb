@@ -86,6 +86,13 @@ Public Class GlobalHotkeyTests
         StartProgram("--a shift --c / --n 5", "German.lng")
         PressKeys("shift+7")
         Assert.True(WaitFor("GlobalHotKeyTrigger", "1"))
+        StopProgram()
+
+        ' A line that cannot be stored, here an empty line right after the header, gives the US layout.
+        IO.File.WriteAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "NLS", "Broken.lng"), "[KeyAssignments]" & vbLf & vbLf & "89=z,FALSE" & vbLf)
+        StartProgram("--c y --n 6", "Broken.lng")
+        PressKeys("y")
+        Assert.True(WaitFor("GlobalHotKeyTrigger", "1"))
     End Sub
 
     <Fact>
