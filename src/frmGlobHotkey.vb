@@ -40,11 +40,8 @@ Public Class frmGlobHotkey
         Me.ShowInTaskbar = False
         Me.Hide()
 
-        Dim tmpCommands(2) As String
+        Dim tmpCommands() As String
         Dim tmpCommand As String
-        tmpCommands(0) = ""
-        tmpCommands(1) = ""
-        tmpCommands(2) = ""
         Dim tmpCnt As Integer
         Dim tmpUbound As Integer
         Dim tmpHotKeyNumber As String
@@ -113,7 +110,6 @@ Public Class frmGlobHotkey
     End Sub
 
     Private Sub globalHooks_KeyDown(ByVal sender As Object, ByVal e As KeyEventArgs) Handles MOdglobalHooks.KeyDown
-        Dim tmpText As String = ""
         ' The modifier bits of Keys (Shift &H10000, Control &H20000, Alt &H40000) shifted right by
         ' 16 give the same 1/2/4 encoding as the --a attribute. For example, Ctrl+Shift is &H30000
         ' >> 16 = 3.
@@ -136,7 +132,6 @@ Public Class frmGlobHotkey
         Dim tmpCRFlag As Boolean
 
         Dim tmpCnt As Integer
-        Dim strTmp As String
 
         ' skip the modifying keys
         If ((p_KeyCode = Keys.None) Or (p_KeyCode = Keys.LControlKey) Or (p_KeyCode = Keys.LShiftKey) Or (p_KeyCode = Keys.RShiftKey) Or (p_KeyCode = Keys.LMenu) Or (p_KeyCode = Keys.RMenu)) Then
@@ -185,8 +180,6 @@ Public Class frmGlobHotkey
                 ' agree, e.g. "+" for Shift or "+^" for Ctrl+Shift. The prefix is then cleared. If
                 ' several entries match, the last one in file order wins.
                 If (arrMOdCharArray(tmpCnt, 1) = tmpCode) And (arrMOdCharArray(tmpCnt, 3) = MOdPreChar) Then
-                    strTmp = arrMOdCharArray(221, 2)
-
                     tmpCode = arrMOdCharArray(tmpCnt, 2)
                     MOdPreChar = ""
 
