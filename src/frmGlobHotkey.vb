@@ -639,20 +639,20 @@ Public Class frmGlobHotkey
 
 
     ''' <summary>
-    ''' Returns a String inside an Object. p_Modifiers is only read.
+    ''' p_Modifiers is only read.
     ''' </summary>
-    Function GetModifiersAsText(ByRef p_Modifiers As Short) As Object
+    Function GetModifiersAsText(ByRef p_Modifiers As Short) As String
         Dim tmpText As String = ""
-        Dim nAlsoClearModifier As Boolean
+        Dim bModifierSet As Boolean
 
-        nAlsoClearModifier = CBool(p_Modifiers And &H1)
-        If nAlsoClearModifier Then tmpText = tmpText & "+"
+        bModifierSet = CBool(p_Modifiers And &H1)
+        If bModifierSet Then tmpText = tmpText & "+"
 
-        nAlsoClearModifier = CBool(p_Modifiers And &H2)
-        If nAlsoClearModifier Then tmpText = tmpText & "^"
+        bModifierSet = CBool(p_Modifiers And &H2)
+        If bModifierSet Then tmpText = tmpText & "^"
 
-        nAlsoClearModifier = CBool(p_Modifiers And &H4)
-        If nAlsoClearModifier Then tmpText = tmpText & "%"
+        bModifierSet = CBool(p_Modifiers And &H4)
+        If bModifierSet Then tmpText = tmpText & "%"
 
         Return tmpText
     End Function
@@ -804,7 +804,7 @@ Public Class frmGlobHotkey
     End Sub
 
     ' read in of language file
-    Private Function ReadLanguageFile() As Integer
+    Private Function ReadLanguageFile() As Boolean
         Dim tmpFilename As String
         ' The file name comes from registry section Language, key LangFile, inside the NLS folder
         ' next to the executable. If the file is absent, the fixed tables in ParseKeyStrokes are
@@ -851,8 +851,8 @@ Public Class frmGlobHotkey
         tmpTwo = ""
         tmpThree = ""
 
-        ' A file that cannot be opened, or a line that cannot be stored, jumps to Exitwithtofail.
-        On Error GoTo Exitwithtofail
+        ' A file that cannot be opened, or a line that cannot be stored, jumps to ExitWithFail.
+        On Error GoTo ExitWithFail
         FileOpen(nFileNumber, p_Filename, OpenMode.Input)
 
         ' and read in the data
@@ -914,7 +914,7 @@ LoopL:
         Exit Sub
 
         ' On error reset all language values to standard (return to the last value)
-Exitwithtofail:
+ExitWithFail:
         bMOdKeyboardLanguageChosen = False
         FileClose(nFileNumber)
     End Sub
